@@ -67,10 +67,10 @@ Namespace Arquivo.Video
             ' formatted "01:02:05".
             Dim horas, minutos, segs As Integer
             segs = Segundos
-            If segs > 60 Then
+            If segs >= 60 Then
                 minutos = Math.DivRem(segs, 60, segs)
 
-                If minutos > 60 Then
+                If minutos >= 60 Then
                     horas = Math.DivRem(minutos, 60, minutos)
                 End If
             End If
