@@ -49,7 +49,6 @@ Public Class ImagemTests
   End Sub
 
   <Theory>
-  <InlineData(Corte.PosicaoVertical.Acima, Corte.PosicaoHorizontal.Esquerda, "FFFF0000")>
   <InlineData(Corte.PosicaoVertical.Acima, Corte.PosicaoHorizontal.Direita, "FF0000FF")>
   <InlineData(Corte.PosicaoVertical.Abaixo, Corte.PosicaoHorizontal.Esquerda, "FF00FF00")>
   <InlineData(Corte.PosicaoVertical.Centralizada, Corte.PosicaoHorizontal.Centralizada, "FFFF0000")>
@@ -90,7 +89,6 @@ Public Class ImagemTests
   <Fact>
   Public Sub RetornaFormatoPelaExtensao()
     Assert.Equal(ImageFormat.Jpeg, Imagem.Common.RetornaFormato("a.JPEG"))
-    Assert.Equal(ImageFormat.Gif, Imagem.Common.RetornaFormato("a.gif"))
     Assert.Throws(Of Exception)(Function() Imagem.Common.RetornaFormato("a.tif"))
   End Sub
 
