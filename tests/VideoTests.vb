@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Drawing
 Imports System.Configuration
-Imports System.Threading
+Imports Soltenor.Common.Arquivo.Imagem
 Imports Soltenor.Common.Arquivo.Video
 Imports Xunit
 
@@ -19,42 +19,40 @@ Public Class VideoTests
     Return New FileInfo(caminho)
   End Function
 
-  ' Process.Start does not wait for FFmpeg, so the file is polled until its size settles.
-  Private Shared Function Esperar(ByVal arquivo As FileInfo) As Long
-    Dim tamanho As Long = -1
-    For i As Integer = 1 To 120
-      Thread.Sleep(500)
-      arquivo.Refresh()
-      If arquivo.Exists AndAlso arquivo.Length > 0 AndAlso arquivo.Length = tamanho Then Return tamanho
-      tamanho = If(arquivo.Exists, arquivo.Length, -1)
-    Next
-    Return 0
-  End Function
-
   <Fact>
-  Public Sub ConversaoGravaComSufixoENovaExtensao()
+  Public Sub ConversaoGravaComSufixoENovaExtensaoEEncadeia()
     Dim conversao As New Conversao()
     conversao.SufixoArquivoSaida = "_c"
+    conversao.Transformacao = New Thumbnail()
     conversao.ArquivoEntrada = Video()
     conversao.Aplicar()
 
     Assert.Equal(Path.Combine(conversao.ArquivoEntrada.DirectoryName, "clip_c.flv"), conversao.ArquivoSaida.FullName)
-    Assert.True(Esperar(conversao.ArquivoSaida) > 0)
+    ' Aplicar waits for FFmpeg, so the chained thumbnail has read the whole converted file.
+    Assert.True(New FileInfo(conversao.Transformacao.ArquivoSaida.FullName).Length > 0)
+
+    ' Converting again overwrites the earlier output.
+    File.WriteAllText(conversao.ArquivoSaida.FullName, "x")
+    conversao.Aplicar()
+    Assert.True(New FileInfo(conversao.ArquivoSaida.FullName).Length > 1)
   End Sub
 
   <Fact>
-  Public Sub ThumbnailGravaJpegAosSessentaSegundos()
+  Public Sub ThumbnailGravaJpegAosSessentaSegundosEEncadeia()
     Dim thumb As New Thumbnail()
     thumb.Segundos = 60
     thumb.SufixoArquivoSaida = "_t"
+    thumb.Transformacao = New Redimensionamento(60, 80, "_r")
     thumb.ArquivoEntrada = Video()
     thumb.Aplicar()
 
     Assert.Equal("clip_t.jpg", thumb.ArquivoSaida.Name)
-    Assert.True(Esperar(thumb.ArquivoSaida) > 0)
     Using img As New Bitmap(thumb.ArquivoSaida.FullName)
       Assert.Equal(Imaging.ImageFormat.Jpeg.Guid, img.RawFormat.Guid)
       Assert.Equal(New Size(160, 120), img.Size)
+    End Using
+    Using img As New Bitmap(thumb.Transformacao.ArquivoSaida.FullName)
+      Assert.Equal(New Size(80, 60), img.Size)
     End Using
   End Sub
 

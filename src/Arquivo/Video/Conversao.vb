@@ -80,8 +80,11 @@ Namespace Arquivo.Video
             ' "clip_c.flv". FFmpeg infers the output container from this extension.
             _ArquivoSaida = New FileInfo(Path.ChangeExtension(Common.AplicarSufixo(ArquivoEntrada.FullName, SufixoArquivoSaida), "." & Me.NovoFormato.ToString()))
 
-            ' Both paths are quoted so that spaces in folder names survive as one argument.
-            Process.Start(ConfigurationManager.AppSettings("FFMpegPath"), String.Format(" -i ""{0}"" ""{1}""", ArquivoEntrada.FullName, _ArquivoSaida.FullName))
+            ' Both paths are quoted so that spaces in folder names survive as one argument. -y
+            ' overwrites an earlier output, and the next step waits until FFmpeg has finished.
+            Using ffmpeg As Process = Process.Start(ConfigurationManager.AppSettings("FFMpegPath"), String.Format(" -y -i ""{0}"" ""{1}""", ArquivoEntrada.FullName, _ArquivoSaida.FullName))
+                ffmpeg.WaitForExit()
+            End Using
 
             If Not Transformacao Is Nothing Then
                 Transformacao.ArquivoEntrada = ArquivoSaida

@@ -80,14 +80,16 @@ Namespace Arquivo.Video
             _ArquivoSaida = New FileInfo(Path.ChangeExtension(Common.AplicarSufixo(ArquivoEntrada.FullName, SufixoArquivoSaida), ".jpg"))
 
             ' -y overwrites an existing thumbnail, -vframes 1 takes a single frame, and -an drops
-            ' audio.
-            Process.Start(ConfigurationManager.AppSettings("FFMpegPath"), _
+            ' audio. The next step waits until FFmpeg has written the JPEG.
+            Using ffmpeg As Process = Process.Start(ConfigurationManager.AppSettings("FFMpegPath"), _
             String.Format(" -y -i ""{0}"" -vframes 1 -ss {2:00}:{3:00}:{4:00} -an -vcodec mjpeg -f rawvideo ""{1}""", _
             ArquivoEntrada.FullName, _
             ArquivoSaida.FullName, _
             horas, _
             minutos, _
             segs))
+                ffmpeg.WaitForExit()
+            End Using
 
             If Not Transformacao Is Nothing Then
                 Transformacao.ArquivoEntrada = ArquivoSaida
