@@ -45,6 +45,7 @@ Public Class ImagemTests
     Using img As Bitmap = Ler(Path.Combine(entrada.DirectoryName, "foto_c_r.jpg"))
       Assert.Equal(40, img.Width)
       Assert.Equal(20, img.Height)
+      Assert.Equal(ImageFormat.Jpeg.Guid, img.RawFormat.Guid)
     End Using
   End Sub
 

@@ -94,9 +94,9 @@ Namespace Arquivo
 
                 _ArquivoSaida = New FileInfo(Global.Soltenor.Common.Arquivo.Common.AplicarSufixo(ArquivoEntrada.FullName, SufixoArquivoSaida))
 
-				' No format is passed. A new Bitmap has no encoder of its own, so GDI+ writes PNG
-				' data whatever the file extension is.
-				bmpSaida.Save(_ArquivoSaida.FullName)
+				' The encoder is chosen from the input extension, so the output keeps the input's
+				' format, as in Corte.
+				bmpSaida.Save(_ArquivoSaida.FullName, Imagem.Common.RetornaFormato(ArquivoEntrada.FullName))
 
 				bmpSaida.Dispose()
 				grpImg.Dispose()
