@@ -16,6 +16,7 @@ Public Class ValidacaoTests
   Public Sub EmailValido()
     Assert.True(Validacao.EmailValido("joao.silva@exemplo.com.br"))
     Assert.False(Validacao.EmailValido("joao.exemplo.com"))
+    Assert.False(Validacao.EmailValido("joao silva@exemplo.com"))
   End Sub
 
 End Class

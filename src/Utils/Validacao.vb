@@ -5,7 +5,7 @@ Namespace Utils
 Public Class Validacao
 
     Public Shared Function EmailValido(ByVal pEmail As String) As Boolean
-        Dim PadraoRE As String = "\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"
+        Dim PadraoRE As String = "^\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*$"
 
         Dim NovoValidor As New Regex(PadraoRE)
 
