@@ -26,7 +26,7 @@ Public Class DbFacadeTests
     Dim db As New DbFacade(ConfigurationManager.ConnectionStrings("MySql").ConnectionString, New MySqlFactory())
     db.ExecuteNonQuery(db.GetCommand("DROP TABLE IF EXISTS pessoa"))
     db.ExecuteNonQuery(db.GetCommand("CREATE TABLE pessoa (id INT AUTO_INCREMENT PRIMARY KEY, nome VARCHAR(50), cidade VARCHAR(50), tipo INT)"))
-    For Each p As Object() In {New Object() {"Ana", "Recife", 1}, New Object() {"Bia Ltda", "Natal", 2}}
+    For Each p As Object() In {New Object() {"Ana", "Recife", 1}, New Object() {"Bia Ltda", "Natal", 2}, New Object() {"Caio", DBNull.Value, DBNull.Value}}
       Dim insert As IDbCommand = db.GetCommand("INSERT INTO pessoa (nome, cidade, tipo) VALUES (@nome, @cidade, @tipo)")
       db.AddParameter(insert, "@nome", p(0))
       db.AddParameter(insert, "@cidade", p(1))
@@ -34,12 +34,15 @@ Public Class DbFacadeTests
       db.ExecuteNonQuery(insert)
     Next
 
-    Assert.Equal(2L, CLng(db.ExecuteScalar(db.GetCommand("SELECT COUNT(*) FROM pessoa"))))
+    Assert.Equal(3L, CLng(db.ExecuteScalar(db.GetCommand("SELECT COUNT(*) FROM pessoa"))))
 
     Const consulta As String = "SELECT id AS Id, nome AS nome_pessoa, cidade AS `Endereco::Cidade`, tipo AS Tipo FROM pessoa"
     Dim lista As New List(Of Pessoa)
     db.WrapList(lista, db.GetCommand(consulta & " ORDER BY id"))
-    Assert.Equal({"Ana", "Bia Ltda"}, lista.Select(Function(x) x.Nome))
+    Assert.Equal({"Ana", "Bia Ltda", "Caio"}, lista.Select(Function(x) x.Nome))
+    ' NULL columns leave the property at its default.
+    Assert.Null(lista(2).Endereco.Cidade)
+    Assert.Equal(0, CInt(lista(2).Tipo))
 
     Dim cmd As IDbCommand = db.GetCommand(consulta & " WHERE nome = @nome")
     db.AddParameter(cmd, "@nome", "Bia Ltda")

@@ -103,11 +103,11 @@ Namespace DAO
 
             Try
                 Cmd.Connection.Open()
-                Dim reader As IDataReader = Cmd.ExecuteReader()
-
-                While reader.Read()
-                    ListToFill.Add(WrapObject(PropertyType, reader))
-                End While
+                Using reader As IDataReader = Cmd.ExecuteReader()
+                    While reader.Read()
+                        ListToFill.Add(WrapObject(PropertyType, reader))
+                    End While
+                End Using
             Finally
                 Cmd.Connection.Close()
             End Try
@@ -121,11 +121,11 @@ Namespace DAO
 
             Try
                 Cmd.Connection.Open()
-                Dim reader As IDataReader = Cmd.ExecuteReader()
-
-                If reader.Read() Then
-                    obj = WrapObject(ObjType, reader)
-                End If
+                Using reader As IDataReader = Cmd.ExecuteReader()
+                    If reader.Read() Then
+                        obj = WrapObject(ObjType, reader)
+                    End If
+                End Using
             Finally
                 Cmd.Connection.Close()
             End Try
@@ -144,7 +144,7 @@ Namespace DAO
 
 		''' <summary>
 		''' ObjType needs a public parameterless constructor. Columns that match no writable
-		''' property are skipped.
+		''' property are skipped, and so are NULL values, which leave the property at its default.
 		''' </summary>
 		Private Function WrapObject(ByVal ObjType As Type, ByVal Reader As IDataReader) As Object
 
@@ -173,7 +173,7 @@ Namespace DAO
                         Next
                     End If
 
-                    If (Not propInfo Is Nothing) AndAlso propInfo.CanWrite Then
+                    If (Not propInfo Is Nothing) AndAlso propInfo.CanWrite AndAlso Not Reader.IsDBNull(idx) Then
                         If Not propInfo.PropertyType.IsEnum Then
                             ' The value is converted to the column's field type, not the property
                             ' type, so the two must be compatible.
@@ -200,9 +200,8 @@ Namespace DAO
                             ' columns can fill a fresh object graph.
                             If valObj Is Nothing Then
                                 valObj = Assembly.GetAssembly(pi.PropertyType).CreateInstance(pi.PropertyType.FullName)
+                                pi.SetValue(o, valObj, Nothing)
                             End If
-
-                            pi.SetValue(o, valObj, Nothing)
 
                             o = valObj
                         End If
@@ -210,7 +209,7 @@ Namespace DAO
 
                     Dim pi0 As PropertyInfo = o.GetType().GetProperty(colunas(colunas.Length - 1))
 
-                    If (Not pi0 Is Nothing) AndAlso pi0.CanWrite Then
+                    If (Not pi0 Is Nothing) AndAlso pi0.CanWrite AndAlso Not Reader.IsDBNull(idx) Then
                         If Not pi0.PropertyType.IsEnum Then
                             pi0.SetValue(o, Convert.ChangeType(Reader(idx), Reader.GetFieldType(idx)), Nothing)
                         Else
