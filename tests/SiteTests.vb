@@ -61,8 +61,13 @@ Public Class SiteTests
     Dim nome As String = Enviar(img)
     Using wc As New WebClient()
       Assert.Equal(File.ReadAllBytes(img), wc.DownloadData(Site & "?acao=download&nome=" & nome))
-      Assert.Equal("attachment; filename=" & nome, wc.ResponseHeaders("Content-Disposition"))
+      Assert.Equal("attachment; filename=""" & nome & """", wc.ResponseHeaders("Content-Disposition"))
       Assert.Equal(New FileInfo(img).Length.ToString(), wc.ResponseHeaders("Content-Length"))
+    End Using
+    ' The download has closed the file: no process holds it open.
+    Dim ls As New ProcessStartInfo("bash", "-c ""ls -l /proc/*/fd 2>/dev/null""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+    Using p As Process = Process.Start(ls)
+      Assert.DoesNotContain(Path.Combine(Arquivos, nome), p.StandardOutput.ReadToEnd())
     End Using
   End Sub
 
