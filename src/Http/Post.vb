@@ -22,7 +22,7 @@ Public Class Post
       WebRequest.ContentType = "application/x-www-form-urlencoded"
 
       Dim Request As New StringBuilder()
-      Dim cookie As String
+      Dim Corpo As String
 
       If Parametros.Count > 0 Then
 
@@ -37,9 +37,9 @@ Public Class Post
         WebRequest.ContentLength = 0
       End If
 
-      cookie = Request.ToString()
+      Corpo = Request.ToString()
 
-      Dim buffer() As Byte = System.Text.Encoding.UTF8.GetBytes(cookie)
+      Dim buffer() As Byte = System.Text.Encoding.UTF8.GetBytes(Corpo)
 
       WebRequest.ContentLength = buffer.Length
 
