@@ -207,13 +207,13 @@ Namespace DAO
                         End If
                     Next
 
-                    Dim pi0 As PropertyInfo = o.GetType().GetProperty(colunas(colunas.Length - 1))
+                    Dim piColuna As PropertyInfo = o.GetType().GetProperty(colunas(colunas.Length - 1))
 
-                    If (Not pi0 Is Nothing) AndAlso pi0.CanWrite AndAlso Not Reader.IsDBNull(idx) Then
-                        If Not pi0.PropertyType.IsEnum Then
-                            pi0.SetValue(o, Convert.ChangeType(Reader(idx), Reader.GetFieldType(idx)), Nothing)
+                    If (Not piColuna Is Nothing) AndAlso piColuna.CanWrite AndAlso Not Reader.IsDBNull(idx) Then
+                        If Not piColuna.PropertyType.IsEnum Then
+                            piColuna.SetValue(o, Convert.ChangeType(Reader(idx), Reader.GetFieldType(idx)), Nothing)
                         Else
-                            pi0.SetValue(o, Convert.ChangeType(Reader(idx), TypeCode.Int32), Nothing)
+                            piColuna.SetValue(o, Convert.ChangeType(Reader(idx), TypeCode.Int32), Nothing)
                         End If
                     End If
                 End If
