@@ -9,9 +9,7 @@ Public Class Validacao
 
         Dim NovoValidor As New Regex(PadraoRE)
 
-        Dim IsValido As Boolean = NovoValidor.IsMatch(pEmail)
-
-        Return IsValido
+        Return NovoValidor.IsMatch(pEmail)
     End Function
 
   Public Shared Function ValidaCPF(ByVal sourceCPF As String) As Boolean
