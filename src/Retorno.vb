@@ -62,7 +62,7 @@ Public Class Retorno(Of T)
     Set(ByVal value As T)
       ' Nothing or an empty IList sets Codigo 2 and keeps any earlier result. Anything else sets
       ' Codigo 0, replacing an earlier error code.
-      If value Is Nothing OrElse (value.GetType().GetInterface("IList") IsNot Nothing AndAlso CType(CType(value, Object), IList).Count < 1) Then
+      If value Is Nothing OrElse (value.GetType().GetInterface("IList") IsNot Nothing AndAlso CType(value, IList).Count < 1) Then
         Codigo = 2
       Else
         Codigo = 0
