@@ -1,7 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Data.OracleClient
-Imports System.Data.SqlDbType
-
 Namespace DAO
 
   ''' <summary>

@@ -1,6 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Data.OracleClient
-Imports System.Data.SqlDbType
 
 Namespace DAO
 
